@@ -105,7 +105,7 @@ INSERT INTO vpimadeoutdoc (idvpinvoicesmadeout, IDGRCOMPANY, IDGDOCUMENT, Source
     <Fact>
     Public Sub ExistingFileIsReplacedOnlyWhenAnsweredYes()
         File.WriteAllText(OutFile, "old")
-        Host("n" & vbLf)
+        Host("n" & vbLf & Categories)
         Assert.Equal("old", File.ReadAllText(OutFile))
 
         Host("y" & vbLf & Categories)
