@@ -1,7 +1,5 @@
 ' Stand-in for the host program's messages dialog (SAFCompNET): shows Messages read-only and
 ' scrollable, with a button that closes it.
-Imports System.Windows.Forms
-
 Namespace SAFCompNET
 
     Public Class frmImpMessagesBase
