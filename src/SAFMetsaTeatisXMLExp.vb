@@ -348,8 +348,8 @@ Public Class SAFMetsaTeatisXMLExp
                 i = i + 1
 JÄRGMINE:
                 ' Once the first record reaches this label, Resume Next stays in force for the
-                ' rest of the export. From then on a failing statement is skipped instead of
-                ' jumping to EndWithErrors.
+                ' rest of the sections. Until the write below, a failing statement is skipped
+                ' instead of jumping to EndWithErrors.
                 On Error Resume Next
                 JRK = JRK + 1
                 ' JRK starts at 2 and is incremented before this call, so the first record reports
@@ -463,7 +463,8 @@ JÄRGMINE1:
         End With
 
         ' FUNC_err marks the writer as open, so the handler at EndWithErrors closes it if the
-        ' write fails.
+        ' write fails. The write is flushed so that a failure jumps there before success is shown.
+        On Error GoTo EndWithErrors
         If file_Renamed <> "" AndAlso (ErrFileStr = "" Or MingiJama) Then
             ' Encoding.Default is required. ASCII2UTF8 has already turned each listed letter into
             ' two characters that hold its UTF-8 bytes, and the BOM is built the same way. A UTF-8
@@ -472,6 +473,7 @@ JÄRGMINE1:
             StreamW = New System.IO.StreamWriter(me_FileName, False, System.Text.Encoding.Default)
             FUNC_err = True
             StreamW.WriteLine(file_Renamed)
+            StreamW.Flush()
             mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_ExSuccess), SAFMsgBoxStyle.MsgBoxInformation, "", "", 0)
         End If
 

@@ -165,6 +165,13 @@ INSERT INTO vpimadeoutdoc (idvpinvoicesmadeout, IDGRCOMPANY, IDGDOCUMENT, Source
         Dim Logged = File.ReadAllLines(OutFile & ".err")
         Assert.StartsWith("****** Errors", Logged(0))
         Assert.Contains(Logged(1), Output)
+
+        ' A locked output file fails the write, which is shown and logged instead of success.
+        Using Lock = File.Create(OutFile)
+            Output = Host("y" & vbLf & Categories)
+        End Using
+        Assert.DoesNotContain(UIStrings.SStr(UIStrings.safStrings.msg_ExSuccess), Output)
+        Assert.Equal(2, File.ReadAllLines(OutFile & ".err").Count(Function(Line) Line.StartsWith("****** Errors")))
     End Sub
 
     <Fact>
