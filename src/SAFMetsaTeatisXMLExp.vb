@@ -513,7 +513,11 @@ ExportError:
 EndWithErrors:
         If Err.Number <> 0 Then
             _err = Err.Description
+            ' Resume ends the active handler. Until then a failure below, such as a log that
+            ' cannot be written, would escape Resume Next and reach the caller.
+            Resume LogError
         End If
+LogError:
         On Error Resume Next
         If FUNC_err Then
             StreamW.Close()

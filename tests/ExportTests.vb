@@ -172,6 +172,10 @@ INSERT INTO vpimadeoutdoc (idvpinvoicesmadeout, IDGRCOMPANY, IDGDOCUMENT, Source
         End Using
         Assert.DoesNotContain(UIStrings.SStr(UIStrings.safStrings.msg_ExSuccess), Output)
         Assert.Equal(2, File.ReadAllLines(OutFile & ".err").Count(Function(Line) Line.StartsWith("****** Errors")))
+
+        ' In a missing folder neither the file nor its log can be written; the failure is still shown.
+        Output = Host(Categories, Path.Combine(Folder, "missing", "out.xml"))
+        Assert.Contains(Path.Combine(Folder, "missing"), Output)
     End Sub
 
     <Fact>
