@@ -56,7 +56,7 @@ Public Class SAFMetsaTeatisXMLExp
         Dim GRART As ISAFObject
         Dim params As ISAFParams
         Dim Company As ISAFObject
-        Dim file_Renamed As String
+        Dim FileText As String
         Dim SAFCompanyID As Integer
         Dim quantity As Double
         Dim JRK As Integer
@@ -246,11 +246,11 @@ Public Class SAFMetsaTeatisXMLExp
 
         Company = SAFObject.SAFConnect.Parent.InitObject("SELECT Code,Name,REGNO from GRCOMPANY WHERE ID=" & SAFCompanyID, "", "", "", SAFRecordSetType.SAFRecordSetPermanent)
 
-        file_Renamed = Chr(239) & Chr(187) & Chr(191) & "<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " ?>" & vbCrLf
+        FileText = Chr(239) & Chr(187) & Chr(191) & "<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & " ?>" & vbCrLf
 
-        file_Renamed = file_Renamed & "<Deklaratsioon xmlns:xsi=" & Chr(34) & "http://www.w3.org/2001/XMLSchema-instance" & Chr(34) & ">" & vbCrLf
+        FileText = FileText & "<Deklaratsioon xmlns:xsi=" & Chr(34) & "http://www.w3.org/2001/XMLSchema-instance" & Chr(34) & ">" & vbCrLf
 
-        file_Renamed = file_Renamed & "<Aasta>" & Year(SAFObject.field("DOCENDDATE")) & "</Aasta>" & vbCrLf
+        FileText = FileText & "<Aasta>" & Year(SAFObject.field("DOCENDDATE")) & "</Aasta>" & vbCrLf
 
         ' The quarter comes from the document end date's month. For example, month 5 gives "2".
         Select Case CStr(Month(SAFObject.field("DOCENDDATE")))
@@ -265,10 +265,10 @@ Public Class SAFMetsaTeatisXMLExp
                 Kvartal = "4"
         End Select
 
-        file_Renamed = file_Renamed & "<Kvartal>" & Kvartal & "</Kvartal>" & vbCrLf
+        FileText = FileText & "<Kvartal>" & Kvartal & "</Kvartal>" & vbCrLf
 
-        file_Renamed = file_Renamed & "<Deklarandi_kood>" & Company.field("REGNO") & "</Deklarandi_kood>" & vbCrLf
-        file_Renamed = file_Renamed & "<Kommentaar>" & ASCII2UTF8(CStr(Company.field("Name"))) & "</Kommentaar>" & vbCrLf
+        FileText = FileText & "<Deklarandi_kood>" & Company.field("REGNO") & "</Deklarandi_kood>" & vbCrLf
+        FileText = FileText & "<Kommentaar>" & ASCII2UTF8(CStr(Company.field("Name"))) & "</Kommentaar>" & vbCrLf
 
         With MMMQ
             .FirstRec()
@@ -326,25 +326,25 @@ Public Class SAFMetsaTeatisXMLExp
         With MMMQ
             .FirstRec()
             ' The section tags are written even when the query returned no rows.
-            file_Renamed = file_Renamed & "<MMM>" & vbCrLf
+            FileText = FileText & "<MMM>" & vbCrLf
             While Not .EOF
 
                 ' Rows without a registry code are left out only after the user accepts the
                 ' warning. If there was no warning, no such rows exist.
                 If .field("regno") = "" And MingiJama Then GoTo JÄRGMINE
 
-                file_Renamed = file_Renamed & "<MMMTehing>" & vbCrLf
-                file_Renamed = file_Renamed & "<Ostja_kood>" & ASCII2UTF8(CStr(.field("regno"))) & "</Ostja_kood>" & vbCrLf
-                file_Renamed = file_Renamed & "<Ostja_nimi>" & ASCII2UTF8(CStr(.field("CompanyName"))) & "</Ostja_nimi>" & vbCrLf
+                FileText = FileText & "<MMMTehing>" & vbCrLf
+                FileText = FileText & "<Ostja_kood>" & ASCII2UTF8(CStr(.field("regno"))) & "</Ostja_kood>" & vbCrLf
+                FileText = FileText & "<Ostja_nimi>" & ASCII2UTF8(CStr(.field("CompanyName"))) & "</Ostja_nimi>" & vbCrLf
                 ' Only the first two characters are written, for example "EE".
-                file_Renamed = file_Renamed & "<Ostja_rikk>" & Left(.field("rikk"), 2) & "</Ostja_rikk>" & vbCrLf
-                file_Renamed = file_Renamed & "<tehingu_kuupaev>" & VB6Helper.VB6Helper.Vb6Format(.field("dealdate"), "YYYY-MM-DD") & "</tehingu_kuupaev>" & vbCrLf
-                file_Renamed = file_Renamed & "<tehingu_dokumendi_nr>" & ASCII2UTF8(CStr(.field("sourcedocno"))) & "</tehingu_dokumendi_nr>" & vbCrLf
+                FileText = FileText & "<Ostja_rikk>" & Left(.field("rikk"), 2) & "</Ostja_rikk>" & vbCrLf
+                FileText = FileText & "<tehingu_kuupaev>" & VB6Helper.VB6Helper.Vb6Format(.field("dealdate"), "YYYY-MM-DD") & "</tehingu_kuupaev>" & vbCrLf
+                FileText = FileText & "<tehingu_dokumendi_nr>" & ASCII2UTF8(CStr(.field("sourcedocno"))) & "</tehingu_dokumendi_nr>" & vbCrLf
                 ' CInt rounds half to even, so 2.5 gives 2 and 3.5 gives 4.
-                file_Renamed = file_Renamed & "<kogus>" & CStr(CInt(.field("quantity"))) & "</kogus>" & vbCrLf
-                file_Renamed = file_Renamed & "<kogu_maksumus>" & CStr(CInt(.field("Amount"))) & "</kogu_maksumus>" & vbCrLf
-                file_Renamed = file_Renamed & "<kaibemaks>" & CStr(CInt(.field("KM"))) & "</kaibemaks>" & vbCrLf
-                file_Renamed = file_Renamed & "</MMMTehing>" & vbCrLf
+                FileText = FileText & "<kogus>" & CStr(CInt(.field("quantity"))) & "</kogus>" & vbCrLf
+                FileText = FileText & "<kogu_maksumus>" & CStr(CInt(.field("Amount"))) & "</kogu_maksumus>" & vbCrLf
+                FileText = FileText & "<kaibemaks>" & CStr(CInt(.field("KM"))) & "</kaibemaks>" & vbCrLf
+                FileText = FileText & "</MMMTehing>" & vbCrLf
                 i = i + 1
 JÄRGMINE:
                 ' Once the first record reaches this label, Resume Next stays in force for the
@@ -359,26 +359,26 @@ JÄRGMINE:
                 End If
                 .NextRec()
             End While
-            file_Renamed = file_Renamed & "</MMM>" & vbCrLf
+            FileText = FileText & "</MMM>" & vbCrLf
         End With
 
         'MMO
         With MMOQ
             .FirstRec()
-            file_Renamed = file_Renamed & "<MMO>" & vbCrLf
+            FileText = FileText & "<MMO>" & vbCrLf
             While Not .EOF
 
                 If .field("regno") = "" And MingiJama Then GoTo JÄRGMINE3
 
-                file_Renamed = file_Renamed & "<MMOTehing>" & vbCrLf
-                file_Renamed = file_Renamed & "<myyja_kood>" & ASCII2UTF8(CStr(.field("regno"))) & "</myyja_kood>" & vbCrLf
-                file_Renamed = file_Renamed & "<myyja_nimi>" & ASCII2UTF8(CStr(.field("CompanyName"))) & "</myyja_nimi>" & vbCrLf
-                file_Renamed = file_Renamed & "<tehingu_kuupaev>" & VB6Helper.VB6Helper.Vb6Format(.field("dealdate"), "YYYY-MM-DD") & "</tehingu_kuupaev>" & vbCrLf
-                file_Renamed = file_Renamed & "<tehingu_dokumendi_nr>" & ASCII2UTF8(CStr(.field("sourcedocno"))) & "</tehingu_dokumendi_nr>" & vbCrLf
-                file_Renamed = file_Renamed & "<kogus>" & CStr(CInt(.field("quantity"))) & "</kogus>" & vbCrLf
-                file_Renamed = file_Renamed & "<kogu_maksumus>" & CStr(CInt(.field("Amount"))) & "</kogu_maksumus>" & vbCrLf
-                file_Renamed = file_Renamed & "<kaibemaks>" & CStr(CInt(.field("KM"))) & "</kaibemaks>" & vbCrLf
-                file_Renamed = file_Renamed & "</MMOTehing>" & vbCrLf
+                FileText = FileText & "<MMOTehing>" & vbCrLf
+                FileText = FileText & "<myyja_kood>" & ASCII2UTF8(CStr(.field("regno"))) & "</myyja_kood>" & vbCrLf
+                FileText = FileText & "<myyja_nimi>" & ASCII2UTF8(CStr(.field("CompanyName"))) & "</myyja_nimi>" & vbCrLf
+                FileText = FileText & "<tehingu_kuupaev>" & VB6Helper.VB6Helper.Vb6Format(.field("dealdate"), "YYYY-MM-DD") & "</tehingu_kuupaev>" & vbCrLf
+                FileText = FileText & "<tehingu_dokumendi_nr>" & ASCII2UTF8(CStr(.field("sourcedocno"))) & "</tehingu_dokumendi_nr>" & vbCrLf
+                FileText = FileText & "<kogus>" & CStr(CInt(.field("quantity"))) & "</kogus>" & vbCrLf
+                FileText = FileText & "<kogu_maksumus>" & CStr(CInt(.field("Amount"))) & "</kogu_maksumus>" & vbCrLf
+                FileText = FileText & "<kaibemaks>" & CStr(CInt(.field("KM"))) & "</kaibemaks>" & vbCrLf
+                FileText = FileText & "</MMOTehing>" & vbCrLf
                 i = i + 1
 JÄRGMINE3:
                 On Error Resume Next
@@ -388,32 +388,32 @@ JÄRGMINE3:
                 End If
                 .NextRec()
             End While
-            file_Renamed = file_Renamed & "</MMO>" & vbCrLf
+            FileText = FileText & "</MMO>" & vbCrLf
         End With
 
         'ROM
         With ROMQ
             .FirstRec()
-            file_Renamed = file_Renamed & "<ROM>" & vbCrLf
+            FileText = FileText & "<ROM>" & vbCrLf
             While Not .EOF
 
                 If .field("regno") = "" And MingiJama Then GoTo JÄRGMINE2
 
-                file_Renamed = file_Renamed & "<ROMTehing>" & vbCrLf
-                file_Renamed = file_Renamed & "<Ostja_kood>" & ASCII2UTF8(CStr(.field("regno"))) & "</Ostja_kood>" & vbCrLf
-                file_Renamed = file_Renamed & "<Ostja_nimi>" & ASCII2UTF8(CStr(.field("CompanyName"))) & "</Ostja_nimi>" & vbCrLf
-                file_Renamed = file_Renamed & "<tehingu_kuupaev>" & VB6Helper.VB6Helper.Vb6Format(.field("dealdate"), "YYYY-MM-DD") & "</tehingu_kuupaev>" & vbCrLf
-                file_Renamed = file_Renamed & "<tehingu_dokumendi_nr>" & ASCII2UTF8(CStr(.field("sourcedocno"))) & "</tehingu_dokumendi_nr>" & vbCrLf
-                file_Renamed = file_Renamed & "<kogus>" & CStr(CInt(.field("quantity"))) & "</kogus>" & vbCrLf
-                file_Renamed = file_Renamed & "<kogu_maksumus>" & CStr(CInt(.field("Amount"))) & "</kogu_maksumus>" & vbCrLf
-                file_Renamed = file_Renamed & "<kaibemaks>" & CStr(CInt(.field("KM"))) & "</kaibemaks>" & vbCrLf
+                FileText = FileText & "<ROMTehing>" & vbCrLf
+                FileText = FileText & "<Ostja_kood>" & ASCII2UTF8(CStr(.field("regno"))) & "</Ostja_kood>" & vbCrLf
+                FileText = FileText & "<Ostja_nimi>" & ASCII2UTF8(CStr(.field("CompanyName"))) & "</Ostja_nimi>" & vbCrLf
+                FileText = FileText & "<tehingu_kuupaev>" & VB6Helper.VB6Helper.Vb6Format(.field("dealdate"), "YYYY-MM-DD") & "</tehingu_kuupaev>" & vbCrLf
+                FileText = FileText & "<tehingu_dokumendi_nr>" & ASCII2UTF8(CStr(.field("sourcedocno"))) & "</tehingu_dokumendi_nr>" & vbCrLf
+                FileText = FileText & "<kogus>" & CStr(CInt(.field("quantity"))) & "</kogus>" & vbCrLf
+                FileText = FileText & "<kogu_maksumus>" & CStr(CInt(.field("Amount"))) & "</kogu_maksumus>" & vbCrLf
+                FileText = FileText & "<kaibemaks>" & CStr(CInt(.field("KM"))) & "</kaibemaks>" & vbCrLf
                 ' A non-numeric or empty explanation is written as 0.
                 If IsNumeric(.field("metsateatis")) Then
-                    file_Renamed = file_Renamed & "<metsateatis>" & ASCII2UTF8(CStr(.field("metsateatis"))) & "</metsateatis>" & vbCrLf
+                    FileText = FileText & "<metsateatis>" & ASCII2UTF8(CStr(.field("metsateatis"))) & "</metsateatis>" & vbCrLf
                 Else
-                    file_Renamed = file_Renamed & "<metsateatis>" & "0" & "</metsateatis>" & vbCrLf
+                    FileText = FileText & "<metsateatis>" & "0" & "</metsateatis>" & vbCrLf
                 End If
-                file_Renamed = file_Renamed & "</ROMTehing>" & vbCrLf
+                FileText = FileText & "</ROMTehing>" & vbCrLf
                 i = i + 1
 JÄRGMINE2:
                 On Error Resume Next
@@ -423,31 +423,31 @@ JÄRGMINE2:
                 End If
                 .NextRec()
             End While
-            file_Renamed = file_Renamed & "</ROM>" & vbCrLf
+            FileText = FileText & "</ROM>" & vbCrLf
         End With
 
         'ROO
         With ROOQ
             .FirstRec()
-            file_Renamed = file_Renamed & "<ROO>" & vbCrLf
+            FileText = FileText & "<ROO>" & vbCrLf
             While Not .EOF
 
                 If .field("regno") = "" And MingiJama Then GoTo JÄRGMINE1
 
-                file_Renamed = file_Renamed & "<ROOTehing>" & vbCrLf
-                file_Renamed = file_Renamed & "<myyja_kood>" & ASCII2UTF8(CStr(.field("regno"))) & "</myyja_kood>" & vbCrLf
-                file_Renamed = file_Renamed & "<myyja_nimi>" & ASCII2UTF8(CStr(.field("CompanyName"))) & "</myyja_nimi>" & vbCrLf
-                file_Renamed = file_Renamed & "<tehingu_kuupaev>" & VB6Helper.VB6Helper.Vb6Format(.field("dealdate"), "YYYY-MM-DD") & "</tehingu_kuupaev>" & vbCrLf
-                file_Renamed = file_Renamed & "<tehingu_dokumendi_nr>" & ASCII2UTF8(CStr(.field("sourcedocno"))) & "</tehingu_dokumendi_nr>" & vbCrLf
-                file_Renamed = file_Renamed & "<kogus>" & CStr(CInt(.field("quantity"))) & "</kogus>" & vbCrLf
-                file_Renamed = file_Renamed & "<kogu_maksumus>" & CStr(CInt(.field("Amount"))) & "</kogu_maksumus>" & vbCrLf
-                file_Renamed = file_Renamed & "<kaibemaks>" & CStr(CInt(.field("KM"))) & "</kaibemaks>" & vbCrLf
+                FileText = FileText & "<ROOTehing>" & vbCrLf
+                FileText = FileText & "<myyja_kood>" & ASCII2UTF8(CStr(.field("regno"))) & "</myyja_kood>" & vbCrLf
+                FileText = FileText & "<myyja_nimi>" & ASCII2UTF8(CStr(.field("CompanyName"))) & "</myyja_nimi>" & vbCrLf
+                FileText = FileText & "<tehingu_kuupaev>" & VB6Helper.VB6Helper.Vb6Format(.field("dealdate"), "YYYY-MM-DD") & "</tehingu_kuupaev>" & vbCrLf
+                FileText = FileText & "<tehingu_dokumendi_nr>" & ASCII2UTF8(CStr(.field("sourcedocno"))) & "</tehingu_dokumendi_nr>" & vbCrLf
+                FileText = FileText & "<kogus>" & CStr(CInt(.field("quantity"))) & "</kogus>" & vbCrLf
+                FileText = FileText & "<kogu_maksumus>" & CStr(CInt(.field("Amount"))) & "</kogu_maksumus>" & vbCrLf
+                FileText = FileText & "<kaibemaks>" & CStr(CInt(.field("KM"))) & "</kaibemaks>" & vbCrLf
                 If IsNumeric(.field("metsateatis")) Then
-                    file_Renamed = file_Renamed & "<metsateatis>" & ASCII2UTF8(CStr(.field("metsateatis"))) & "</metsateatis>" & vbCrLf
+                    FileText = FileText & "<metsateatis>" & ASCII2UTF8(CStr(.field("metsateatis"))) & "</metsateatis>" & vbCrLf
                 Else
-                    file_Renamed = file_Renamed & "<metsateatis>" & "0" & "</metsateatis>" & vbCrLf
+                    FileText = FileText & "<metsateatis>" & "0" & "</metsateatis>" & vbCrLf
                 End If
-                file_Renamed = file_Renamed & "</ROOTehing>" & vbCrLf
+                FileText = FileText & "</ROOTehing>" & vbCrLf
                 i = i + 1
 JÄRGMINE1:
                 On Error Resume Next
@@ -457,22 +457,22 @@ JÄRGMINE1:
                 End If
                 .NextRec()
             End While
-            file_Renamed = file_Renamed & "</ROO>" & vbCrLf
+            FileText = FileText & "</ROO>" & vbCrLf
             ' The root element is closed here, after the last section.
-            file_Renamed = file_Renamed & "</Deklaratsioon>" & vbCrLf
+            FileText = FileText & "</Deklaratsioon>" & vbCrLf
         End With
 
         ' FUNC_err marks the writer as open, so the handler at EndWithErrors closes it if the
         ' write fails. The write is flushed so that a failure jumps there before success is shown.
         On Error GoTo EndWithErrors
-        If file_Renamed <> "" AndAlso (ErrFileStr = "" Or MingiJama) Then
+        If FileText <> "" AndAlso (ErrFileStr = "" Or MingiJama) Then
             ' Encoding.Default is required. ASCII2UTF8 has already turned each listed letter into
             ' two characters that hold its UTF-8 bytes, and the BOM is built the same way. A UTF-8
             ' writer would encode those bytes a second time. The False argument overwrites any
             ' existing file.
             StreamW = New System.IO.StreamWriter(me_FileName, False, System.Text.Encoding.Default)
             FUNC_err = True
-            StreamW.WriteLine(file_Renamed)
+            StreamW.WriteLine(FileText)
             StreamW.Flush()
             mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_ExSuccess), SAFMsgBoxStyle.MsgBoxInformation, "", "", 0)
         End If
@@ -561,20 +561,20 @@ LogError:
     End Function
 
     Public Sub New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
     ''' <summary>
     ''' These are the plug-in defaults, set once when the object is created.
     ''' </summary>
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         me_Properties = VB6Helper.VB6Helper.CreateParams()
         SAFServFunctions.ParamsValue(me_Properties, "FileMask") = UIStrings.SStr(1, "", "") '--Metsateatis XML (*.xml)|*.XML
         SAFServFunctions.ParamsValue(me_Properties, "Mode") = "Normal"
         SAFServFunctions.ParamsValue(me_Properties, "ErrResponse") = "Ask"
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         me_Properties = Nothing
         me_SAFObject = Nothing
     End Sub
@@ -631,12 +631,12 @@ LogError:
     ''' sequence. This only holds while the result is written through Encoding.Default. Characters
     ''' that are not listed pass through unchanged as single bytes.
     ''' </summary>
-    Private Function ASCII2UTF8(ByRef Str_Renamed As String) As String
+    Private Function ASCII2UTF8(ByRef Text As String) As String
 
         '--Check formats: &, <, >
         On Error Resume Next
 
-        ASCII2UTF8 = Str_Renamed
+        ASCII2UTF8 = Text
         ASCII2UTF8 = Replace(ASCII2UTF8, Chr(196), (Chr(195) & Chr(132)), 1, -1, CompareMethod.Binary) '"Ä"
         ASCII2UTF8 = Replace(ASCII2UTF8, Chr(228), (Chr(195) & Chr(164)), 1, -1, CompareMethod.Binary) '"ä"
         ASCII2UTF8 = Replace(ASCII2UTF8, Chr(220), (Chr(195) & Chr(156)), 1, -1, CompareMethod.Binary) '"Ü"
@@ -675,8 +675,7 @@ LogError:
     ''' </summary>
     Private Property Properties As ISAFParams Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.Properties
         Get
-            Dim tmp As ISAFParams = me_Properties
-            Return tmp
+            Return me_Properties
         End Get
         Set(ByVal vNewValue As ISAFParams)
             me_Properties = vNewValue
