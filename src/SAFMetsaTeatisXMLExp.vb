@@ -43,12 +43,12 @@ Public Class SAFMetsaTeatisXMLExp
     Private Function ExportData(ByVal SAFObject As Mellaria.SAF.SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.ExportData
         Dim i As Integer
         Dim Count As Integer
-        Dim Filter As String
+        Dim MMMSql As String
         Dim StreamW As System.IO.StreamWriter = Nothing
         Dim ErrFileStr As String = ""
         Dim Kvartal As String = ""
-        Dim MingiJama As Boolean = False
-        Dim Tegevusala(-1) As String
+        Dim WarningAccepted As Boolean = False
+        Dim Metsamaterjal(-1) As String
         Dim Raieõigus(-1) As String
         Dim _err As String
         Dim MaterjalID As Integer 'ID of Mets.materjal
@@ -58,13 +58,13 @@ Public Class SAFMetsaTeatisXMLExp
         Dim Company As ISAFObject
         Dim FileText As String
         Dim SAFCompanyID As Integer
-        Dim quantity As Double
+        Dim StepPercent As Double
         Dim JRK As Integer
         Dim MMMQ As ISAFObject
         Dim MMOQ As ISAFObject
         Dim ROMQ As ISAFObject
         Dim ROOQ As ISAFObject
-        Dim FUNC_err As Boolean
+        Dim WriterOpen As Boolean
 
         On Error GoTo EndWithErrors
 
@@ -92,10 +92,10 @@ Public Class SAFMetsaTeatisXMLExp
                 ' Both lists grow by one slot per category and hold the same codes. The material
                 ' and cutting-right categories are therefore both chosen from the full category
                 ' list.
-                ReDim Preserve Tegevusala(i)
+                ReDim Preserve Metsamaterjal(i)
                 ReDim Preserve Raieõigus(i)
 
-                Tegevusala(i) = .field("Code")
+                Metsamaterjal(i) = .field("Code")
                 Raieõigus(i) = .Field("Code")
                 i = i + 1
                 .NextRec()
@@ -103,7 +103,7 @@ Public Class SAFMetsaTeatisXMLExp
         End With
 
         params = VB6Helper.VB6Helper.CreateParams()
-        SAFServFunctions.ParamsValue(params, "Metsamaterjal") = Tegevusala
+        SAFServFunctions.ParamsValue(params, "Metsamaterjal") = Metsamaterjal
 
         '-- Set type of value
         SAFServFunctions.ParamsValue(params, "Metsamaterjal", "mustexist") = True
@@ -134,7 +134,7 @@ Public Class SAFMetsaTeatisXMLExp
         ' Amount and KM use reference-currency totals when currencymode is 'r' and base totals
         ' otherwise. Every non-aggregate expression in the select list must be repeated in GROUP
         ' BY.
-        Filter = "select G.Dealdate as Dealdate,V.Sourcedocno as Sourcedocno,C.Code as Code,c.regno as regno, sum(R.Quantity) as Quantity,case when o.currencymode='r' then G.TotalAmountref else g.totalamountbase end as Amount, " _
+        MMMSql = "select G.Dealdate as Dealdate,V.Sourcedocno as Sourcedocno,C.Code as Code,c.regno as regno, sum(R.Quantity) as Quantity,case when o.currencymode='r' then G.TotalAmountref else g.totalamountbase end as Amount, " _
               & "case when G.CompanyName='' then C.Name else G.CompanyName end as CompanyName, " _
               & "case when case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end='' then 'EE' else " _
               & " case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end end as Rikk, " _
@@ -152,11 +152,11 @@ Public Class SAFMetsaTeatisXMLExp
               & "case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end='' then 'EE' else " _
               & " case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end end,case when o.currencymode='r' then X.TaxAmountRef else x.taxamountbase end"
 
-        Dim Filter2 As String
-        ' This is the same query as Filter, but for the cutting-right category, feeding the ROM
+        Dim ROMSql As String
+        ' This is the same query as MMMSql, but for the cutting-right category, feeding the ROM
         ' section. The cast lets the explanation take part in GROUP BY and cuts it at 4000
         ' characters.
-        Filter2 = "select G.Dealdate as Dealdate,V.Sourcedocno as Sourcedocno,C.Code as Code,c.regno as regno, sum(R.Quantity) as Quantity,case when o.currencymode='r' then G.TotalAmountref else g.totalamountbase end as Amount, " _
+        ROMSql = "select G.Dealdate as Dealdate,V.Sourcedocno as Sourcedocno,C.Code as Code,c.regno as regno, sum(R.Quantity) as Quantity,case when o.currencymode='r' then G.TotalAmountref else g.totalamountbase end as Amount, " _
               & "case when G.CompanyName='' then C.Name else G.CompanyName end as CompanyName, " _
               & "case when case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end='' then 'EE' else " _
               & " case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end end as Rikk, " _
@@ -174,9 +174,9 @@ Public Class SAFMetsaTeatisXMLExp
               & " case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end='' then 'EE' else " _
               & " case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end end,case when o.currencymode='r' then X.TaxAmountRef else x.taxamountbase end, cast(g.explanation as nvarchar(4000))"
 
-        Dim Filter3 As String
-        ' This is the purchase-invoice counterpart of Filter, for the MMO section.
-        Filter3 = "select G.Dealdate as Dealdate,V.Sourcedocno as Sourcedocno,C.Code as Code,c.regno, sum(R.Quantity) as Quantity,case when o.currencymode='r' then G.TotalAmountref else g.totalamountbase end as Amount, " _
+        Dim MMOSql As String
+        ' This is the purchase-invoice counterpart of MMMSql, for the MMO section.
+        MMOSql = "select G.Dealdate as Dealdate,V.Sourcedocno as Sourcedocno,C.Code as Code,c.regno, sum(R.Quantity) as Quantity,case when o.currencymode='r' then G.TotalAmountref else g.totalamountbase end as Amount, " _
             & "case when G.CompanyName='' then C.Name else G.CompanyName end as CompanyName, " _
             & "case when case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end='' then 'EE' else " _
             & " case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end end as Rikk, " _
@@ -194,9 +194,9 @@ Public Class SAFMetsaTeatisXMLExp
             & "case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end='' then 'EE' else " _
               & " case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end end,case when o.currencymode='r' then X.TaxAmountRef else x.taxamountbase end"
 
-        Dim Filter4 As String
-        ' This is the purchase-invoice counterpart of Filter2, for the ROO section.
-        Filter4 = "select G.Dealdate as Dealdate,V.Sourcedocno as Sourcedocno,C.Code as Code,c.regno, sum(R.Quantity) as Quantity,case when o.currencymode='r' then G.TotalAmountref else g.totalamountbase end as Amount, " _
+        Dim ROOSql As String
+        ' This is the purchase-invoice counterpart of ROMSql, for the ROO section.
+        ROOSql = "select G.Dealdate as Dealdate,V.Sourcedocno as Sourcedocno,C.Code as Code,c.regno, sum(R.Quantity) as Quantity,case when o.currencymode='r' then G.TotalAmountref else g.totalamountbase end as Amount, " _
             & "case when G.CompanyName='' then C.Name else G.CompanyName end as CompanyName, " _
             & "case when case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end='' then 'EE' else " _
               & " case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end end as Rikk, " _
@@ -214,18 +214,16 @@ Public Class SAFMetsaTeatisXMLExp
               & "case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end='' then 'EE' else " _
               & " case when C.TAXOFFICECODE<>'' then C.TAXOFFICECODE else C.Country end end,case when o.currencymode='r' then X.TaxAmountRef else x.taxamountbase end, cast(g.explanation as nvarchar(4000))"
 
-        ' The queries are not in declaration order: Filter goes to MMM, Filter3 to MMO, Filter2 to
-        ' ROM and Filter4 to ROO.
-        MMMQ = SAFObject.SAFConnect.Parent.InitObject(Filter, "", "", "", SAFRecordSetType.SAFRecordSetPermanent)
-        MMOQ = SAFObject.SAFConnect.Parent.InitObject(Filter3, "", "", "", SAFRecordSetType.SAFRecordSetPermanent)
-        ROMQ = SAFObject.SAFConnect.Parent.InitObject(Filter2, "", "", "", SAFRecordSetType.SAFRecordSetPermanent)
-        ROOQ = SAFObject.SAFConnect.Parent.InitObject(Filter4, "", "", "", SAFRecordSetType.SAFRecordSetPermanent)
+        MMMQ = SAFObject.SAFConnect.Parent.InitObject(MMMSql, "", "", "", SAFRecordSetType.SAFRecordSetPermanent)
+        MMOQ = SAFObject.SAFConnect.Parent.InitObject(MMOSql, "", "", "", SAFRecordSetType.SAFRecordSetPermanent)
+        ROMQ = SAFObject.SAFConnect.Parent.InitObject(ROMSql, "", "", "", SAFRecordSetType.SAFRecordSetPermanent)
+        ROOQ = SAFObject.SAFConnect.Parent.InitObject(ROOSql, "", "", "", SAFRecordSetType.SAFRecordSetPermanent)
 
         Count = MMOQ.Count + MMMQ.Count + ROOQ.Count + ROMQ.Count
         On Error GoTo EndWithErrors
 
         If Count Then
-            quantity = 100 / (Count + 1)
+            StepPercent = 100 / (Count + 1)
             JRK = 2
         Else
             mCallback.MsgBox(123, UIStrings.SStr(UIStrings.safStrings.msg_DontExist), SAFMsgBoxStyle.MsgBoxExclamation, "", "", 0)
@@ -318,7 +316,7 @@ Public Class SAFMetsaTeatisXMLExp
             If mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_Warning) & vbCrLf & ErrFileStr, SAFMsgBoxStyle.MsgBoxYesNo Or SAFMsgBoxStyle.MsgBoxExclamation, "", "", 0) = SAFMsgBoxResult.No Then
                 GoTo ExportError
             Else
-                MingiJama = True
+                WarningAccepted = True
             End If
         End If
 
@@ -331,7 +329,7 @@ Public Class SAFMetsaTeatisXMLExp
 
                 ' Rows without a registry code are left out only after the user accepts the
                 ' warning. If there was no warning, no such rows exist.
-                If .field("regno") = "" And MingiJama Then GoTo JÄRGMINE
+                If .field("regno") = "" And WarningAccepted Then GoTo JÄRGMINE
 
                 FileText = FileText & "<MMMTehing>" & vbCrLf
                 FileText = FileText & "<Ostja_kood>" & ASCII2UTF8(CStr(.field("regno"))) & "</Ostja_kood>" & vbCrLf
@@ -353,8 +351,8 @@ JÄRGMINE:
                 On Error Resume Next
                 JRK = JRK + 1
                 ' JRK starts at 2 and is incremented before this call, so the first record reports
-                ' quantity * 2. Skipped rows still advance the progress, so it ends at 100 %.
-                If Not mCallback.Notify(123, enuSAFNotifies.cnotDCIncrementNotify, UIStrings.SStr(UIStrings.safStrings.msg_Export) & VB6Helper.VB6Helper.Vb6Format(quantity * (JRK - 1), "###") & " %", Nothing) Then
+                ' StepPercent * 2. Skipped rows still advance the progress, so it ends at 100 %.
+                If Not mCallback.Notify(123, enuSAFNotifies.cnotDCIncrementNotify, UIStrings.SStr(UIStrings.safStrings.msg_Export) & VB6Helper.VB6Helper.Vb6Format(StepPercent * (JRK - 1), "###") & " %", Nothing) Then
                     GoTo ExportError
                 End If
                 .NextRec()
@@ -368,7 +366,7 @@ JÄRGMINE:
             FileText = FileText & "<MMO>" & vbCrLf
             While Not .EOF
 
-                If .field("regno") = "" And MingiJama Then GoTo JÄRGMINE3
+                If .field("regno") = "" And WarningAccepted Then GoTo JÄRGMINE3
 
                 FileText = FileText & "<MMOTehing>" & vbCrLf
                 FileText = FileText & "<myyja_kood>" & ASCII2UTF8(CStr(.field("regno"))) & "</myyja_kood>" & vbCrLf
@@ -383,7 +381,7 @@ JÄRGMINE:
 JÄRGMINE3:
                 On Error Resume Next
                 JRK = JRK + 1
-                If Not mCallback.Notify(123, enuSAFNotifies.cnotDCIncrementNotify, UIStrings.SStr(UIStrings.safStrings.msg_Export) & VB6Helper.VB6Helper.Vb6Format(quantity * (JRK - 1), "###") & " %", Nothing) Then
+                If Not mCallback.Notify(123, enuSAFNotifies.cnotDCIncrementNotify, UIStrings.SStr(UIStrings.safStrings.msg_Export) & VB6Helper.VB6Helper.Vb6Format(StepPercent * (JRK - 1), "###") & " %", Nothing) Then
                     GoTo ExportError
                 End If
                 .NextRec()
@@ -397,7 +395,7 @@ JÄRGMINE3:
             FileText = FileText & "<ROM>" & vbCrLf
             While Not .EOF
 
-                If .field("regno") = "" And MingiJama Then GoTo JÄRGMINE2
+                If .field("regno") = "" And WarningAccepted Then GoTo JÄRGMINE2
 
                 FileText = FileText & "<ROMTehing>" & vbCrLf
                 FileText = FileText & "<Ostja_kood>" & ASCII2UTF8(CStr(.field("regno"))) & "</Ostja_kood>" & vbCrLf
@@ -418,7 +416,7 @@ JÄRGMINE3:
 JÄRGMINE2:
                 On Error Resume Next
                 JRK = JRK + 1
-                If Not mCallback.Notify(123, enuSAFNotifies.cnotDCIncrementNotify, UIStrings.SStr(UIStrings.safStrings.msg_Export) & VB6Helper.VB6Helper.Vb6Format(quantity * (JRK - 1), "###") & " %", Nothing) Then
+                If Not mCallback.Notify(123, enuSAFNotifies.cnotDCIncrementNotify, UIStrings.SStr(UIStrings.safStrings.msg_Export) & VB6Helper.VB6Helper.Vb6Format(StepPercent * (JRK - 1), "###") & " %", Nothing) Then
                     GoTo ExportError
                 End If
                 .NextRec()
@@ -432,7 +430,7 @@ JÄRGMINE2:
             FileText = FileText & "<ROO>" & vbCrLf
             While Not .EOF
 
-                If .field("regno") = "" And MingiJama Then GoTo JÄRGMINE1
+                If .field("regno") = "" And WarningAccepted Then GoTo JÄRGMINE1
 
                 FileText = FileText & "<ROOTehing>" & vbCrLf
                 FileText = FileText & "<myyja_kood>" & ASCII2UTF8(CStr(.field("regno"))) & "</myyja_kood>" & vbCrLf
@@ -452,7 +450,7 @@ JÄRGMINE2:
 JÄRGMINE1:
                 On Error Resume Next
                 JRK = JRK + 1
-                If Not mCallback.Notify(123, enuSAFNotifies.cnotDCIncrementNotify, UIStrings.SStr(UIStrings.safStrings.msg_Export) & VB6Helper.VB6Helper.Vb6Format(quantity * (JRK - 1), "###") & " %", Nothing) Then
+                If Not mCallback.Notify(123, enuSAFNotifies.cnotDCIncrementNotify, UIStrings.SStr(UIStrings.safStrings.msg_Export) & VB6Helper.VB6Helper.Vb6Format(StepPercent * (JRK - 1), "###") & " %", Nothing) Then
                     GoTo ExportError
                 End If
                 .NextRec()
@@ -462,16 +460,16 @@ JÄRGMINE1:
             FileText = FileText & "</Deklaratsioon>" & vbCrLf
         End With
 
-        ' FUNC_err marks the writer as open, so the handler at EndWithErrors closes it if the
-        ' write fails. The write is flushed so that a failure jumps there before success is shown.
+        ' WriterOpen is True while the writer is open, so the handler at EndWithErrors closes it if
+        ' the write fails. The write is flushed so that a failure jumps there before success is shown.
         On Error GoTo EndWithErrors
-        If FileText <> "" AndAlso (ErrFileStr = "" Or MingiJama) Then
+        If FileText <> "" AndAlso (ErrFileStr = "" Or WarningAccepted) Then
             ' Encoding.Default is required. ASCII2UTF8 has already turned each listed letter into
             ' two characters that hold its UTF-8 bytes, and the BOM is built the same way. A UTF-8
             ' writer would encode those bytes a second time. The False argument overwrites any
             ' existing file.
             StreamW = New System.IO.StreamWriter(me_FileName, False, System.Text.Encoding.Default)
-            FUNC_err = True
+            WriterOpen = True
             StreamW.WriteLine(FileText)
             StreamW.Flush()
             mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_ExSuccess), SAFMsgBoxStyle.MsgBoxInformation, "", "", 0)
@@ -487,7 +485,7 @@ ExportError:
         End If
 
         ' The writer was closed above, so the handler below must not close it again.
-        FUNC_err = False
+        WriterOpen = False
 
         If Trim(ErrFileStr) <> "" Then
             ' The log uses the name the caller passed, before ".xml" was added. For example,
@@ -519,9 +517,9 @@ EndWithErrors:
         End If
 LogError:
         On Error Resume Next
-        If FUNC_err Then
+        If WriterOpen Then
             StreamW.Close()
-            FUNC_err = False
+            WriterOpen = False
         End If
         If _err <> "" Then
             StreamW = New System.IO.StreamWriter(FileName & ".err", True)
