@@ -251,7 +251,7 @@ Public Class SAFMetsaTeatisXMLExp
         FileText = FileText & "<Aasta>" & Year(SAFObject.field("DOCENDDATE")) & "</Aasta>" & vbCrLf
 
         ' The quarter comes from the document end date's month. For example, month 5 gives "2".
-        Select Case CStr(Month(SAFObject.field("DOCENDDATE")))
+        Select Case Month(SAFObject.field("DOCENDDATE"))
 
             Case 1, 2, 3
                 Kvartal = "1"
@@ -593,8 +593,8 @@ LogError:
 
         If Not IsNothing(me_Selection) Then
             If IsArray(me_Selection) Then
-                For I = LBound(CType(me_Selection, Array), 1) To UBound(CType(me_Selection, Array), 1)
-                    IDList = IDList & "," & CType(me_Selection, Array).GetValue(I)
+                For I = LBound(me_Selection, 1) To UBound(me_Selection, 1)
+                    IDList = IDList & "," & me_Selection(I)
                 Next
                 tmpFilter = "ID IN (" & Mid(IDList, 2) & ")"
             Else
